@@ -55,7 +55,7 @@ Public Class TestGUI
             Else
                 lbTestGuiStatus.Text = "Debe ingresar un valor en el COM"
             End If
-        Catch ex As Exception
+        Catch ex As System.Exception
             ' Shows the full exception text, stack trace included.
             lbTestGuiStatus.Text = "Error no controlado: " + ex.ToString
         End Try

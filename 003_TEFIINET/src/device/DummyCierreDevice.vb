@@ -233,7 +233,7 @@ Public Class DummyCierreDevice
             Try
                 lResult = receiveArray()
                 lSuccess = True
-            Catch lEx As Exception
+            Catch lEx As System.Exception
                 ' A timeout is not counted as a retry. It ends the receive at once.
                 If TypeOf lEx Is TimeoutException Then
                     'there is no other way that continue waiting for a message
@@ -294,7 +294,7 @@ Public Class DummyCierreDevice
                 Else
                     lIRetries = lIRetries + 1
                 End If
-            Catch lEx As Exception
+            Catch lEx As System.Exception
                 ' A TEFException from receiveRequest falls into the branch below and counts as a
                 ' retry. Once retries run out, the caller gets TEFException(2) instead.
                 If TypeOf lEx Is TimeoutException Then

@@ -12,7 +12,7 @@ Public Interface IFileEventListener
     ''' <param name="pEx">Si es un cambio de fichero erroneo si el parametro es null no ha habido ninguna 
     ''' eventualidad, en caso de que si halla una excepcion esta vendra informada en este parametro</param>
 
-    Sub notifyFileEvent(ByVal pFile As String, ByVal pStep As Integer, ByVal pEx As Exception)
+    Sub notifyFileEvent(ByVal pFile As String, ByVal pStep As Integer, ByVal pEx As System.Exception)
 
 
 End Interface

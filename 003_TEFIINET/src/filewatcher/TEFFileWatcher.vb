@@ -9,7 +9,7 @@ Namespace filewatcher
     ''' the configured output file.
     ''' </summary>
     Public Class TEFFileWatcher
-        Inherits FileWatcher
+        Inherits file.FileWatcher
 
 #Region "Constructors"
 

@@ -77,6 +77,19 @@ Namespace resource
 			Next
 		End Sub
 
+		''' <summary>
+		''' Reads a comma-separated list of field numbers; a missing key yields Nothing.
+		''' </summary>
+		Protected Function getFieldList(ByVal pKey As Object) As ArrayList
+			Dim value As String = getAttribute(pKey)
+			If value Is Nothing Then Return Nothing
+			Dim fields As New ArrayList
+			For Each item As String In value.Split(","c)
+				If item.Trim <> "" Then fields.Add(CInt(item))
+			Next
+			Return fields
+		End Function
+
         ''' <summary>
         ''' This hook runs during the base constructor, before a derived class's constructor body.
         ''' </summary>

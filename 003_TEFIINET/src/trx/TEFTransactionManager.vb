@@ -241,7 +241,7 @@ Public Class TEFTransactionManager
                         ' configuration falls back to fields 0 and 95.
                         Try
                             vOutputFields = resource.TEFFunctionsFields.getInstance.getOutputFields("GETPAN")
-                        Catch vEx As Exception
+                        Catch vEx As System.Exception
 
                         End Try
 
@@ -331,7 +331,7 @@ Public Class TEFTransactionManager
                     vConfirmation = False
                 End While
             End If
-        Catch vEx As Exception
+        Catch vEx As System.Exception
             Console.WriteLine(vEx.Message)
             Console.WriteLine(vEx.GetType())
             Console.WriteLine(vEx.StackTrace)
@@ -346,7 +346,7 @@ Public Class TEFTransactionManager
                     If vConfirmation Then
                         Try
                             vDevice.refusesMessage()
-                        Catch vEx2 As Exception
+                        Catch vEx2 As System.Exception
                             'No mostramos el error al cliente porque es posible que se haya reventado el NACK porque ya se ha reventado el IACK
                         End Try
                     End If
@@ -446,7 +446,7 @@ Public Class TEFTransactionManager
             If vProvider.isApproved = False Then
                 vResponseCode = "02" 'ERROR EN LA TRANSACCION
             End If
-        Catch vEx As Exception
+        Catch vEx As System.Exception
             Console.WriteLine(vEx.Message)
             Console.WriteLine(vEx.GetType())
             Console.WriteLine(vEx.StackTrace)
