@@ -1,11 +1,12 @@
 Imports System.Diagnostics
 Imports System.IO
+Imports System.Windows.Forms
 Imports TEFII_NET.constants
+Imports TEFII_NET.resource
 Imports Xunit
 
 ''' <summary>
-''' Starts the window as a user does, on the X display of DISPLAY (Xvfb in .ci/run), and reads its
-''' port box with xdotool and xclip.
+''' The window on the X display of DISPLAY (Xvfb in .ci/run).
 ''' </summary>
 Public Class TestGUITests
 
@@ -20,16 +21,26 @@ Public Class TestGUITests
         End Using
     End Function
 
+    Private Shared ReadOnly SHIPPED_RESOURCES As String = IConstants.getResourcePath()
+
+    Private Shared Function copyOfTheResourceFolder() As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        My.Computer.FileSystem.CopyDirectory(SHIPPED_RESOURCES, folder)
+        Return folder
+    End Function
+
+    ''' <summary>
+    ''' Started as a user starts it; its port box is read with xdotool and xclip.
+    ''' </summary>
     <Fact>
     Public Sub WindowShowsThePortNameOfTheResourceFolderGivenAsItsArgument()
-        Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        My.Computer.FileSystem.CopyDirectory(IConstants.getResourcePath(), folder)
+        Dim folder As String = copyOfTheResourceFolder()
         File.WriteAllText(Path.Combine(folder, "serialParam.ini"),
             File.ReadAllText(Path.Combine(folder, "serialParam.ini")).Replace("portName = COM1", "portName = /dev/ttyTEST"))
 
         Dim window As Process = Process.Start("mono", """" & Path.Combine(AppContext.BaseDirectory, "TestComGUI.exe") & """ """ & folder & """")
         Try
-            Dim id As String = run("timeout", "30 xdotool search --sync --name ""Prueba de Puerto Serial""").Split(ControlChars.Lf)(0)
+            Dim id As String = run("timeout", "30 xdotool search --sync --onlyvisible --name ""Prueba de Puerto Serial""").Split(ControlChars.Lf)(0)
             run("xdotool", "windowfocus --sync " & id & " key --window " & id & " ctrl+a ctrl+c")
             Threading.Thread.Sleep(500)
             Assert.Equal("/dev/ttyTEST", run("xclip", "-o -selection clipboard"))
@@ -37,6 +48,28 @@ Public Class TestGUITests
             window.Kill()
             Directory.Delete(folder, True)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Opened in this process; the test plays the terminal on a socat line. Its Load takes this
+    ''' process's command line as the resource folder, so the folder is set again after it.
+    ''' </summary>
+    <Fact>
+    Public Sub TestButtonShowsTheFrameOfTheTerminalAndKeepsTheTypedPort()
+        Dim folder As String = copyOfTheResourceFolder()
+        IConstants.setResourcePath(folder)
+        TEFSerialParameters.getInstance()
+        Using line As New SerialLine(), window As New TestComGUI.TestGUI()
+            window.Show()
+            IConstants.setResourcePath(folder)
+            window.Controls("tbTestGuiCom").Text = line.Pos
+            Threading.Tasks.Task.Delay(500).ContinueWith(Sub(t) line.Terminal.Write(New Byte() {2, 0, 2, 65, 66, 3, 0 Xor 2 Xor 65 Xor 66 Xor 3}, 0, 7))
+            CType(window.Controls("btTestGuiStart"), Button).PerformClick()
+            Assert.Equal("El dispositivo esta listo para usarse: 41 42 ", window.Controls("lbTestGuiStatus").Text)
+            Assert.Contains("portName = " & line.Pos, File.ReadAllText(Path.Combine(folder, "serialParam.ini")))
+        End Using
+        Application.DoEvents()
+        Directory.Delete(folder, True)
     End Sub
 
 End Class
