@@ -1,0 +1,46 @@
+Imports System.IO
+Imports TEFII_NET.file
+Imports TEFII_NET.filewatcher
+Imports TEFII_NET.resource
+Imports Xunit
+
+''' <summary>
+''' The file-drop integration, started as the library's example starts it, on a folder of the test.
+''' </summary>
+Public Class FileWatcherTests
+    Implements IFileEventListener
+
+    Private ReadOnly steps As New Concurrent.ConcurrentQueue(Of String)
+
+    Public Sub notifyFileEvent(ByVal pFile As String, ByVal pStep As Integer, ByVal pEx As System.Exception) Implements IFileEventListener.notifyFileEvent
+        steps.Enqueue(FileWatcher.STEP_FILE_ARRAY(pStep))
+    End Sub
+
+    <Fact>
+    Public Sub RequestFileDroppedGetsItsAnswerWrittenAndIsDeleted()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(folder)
+        For Each setting As String In {"filewatch_path", "fileout_path"}
+            TEFFileWatcherParameters.getInstance().setAttribute(setting, folder)
+        Next
+        TEFDrivers.getInstance().setAttribute("device", "device.DummyDevice")
+        Dim listener As IFileEventListener = Me
+        Dim watcher As New TEFFileWatcher(listener)
+        Dim service As New Threading.Thread(AddressOf watcher.startService)
+        service.IsBackground = True
+        service.Start()
+        Threading.Thread.Sleep(1000)
+
+        Dim request As String = Path.Combine(folder, "tefii_request.txt")
+        File.WriteAllText(request, TransactionTests.SALE)
+        Dim answer As String = Path.Combine(folder, "tefii_response.txt")
+        For wait As Integer = 1 To 100
+            If Not File.Exists(request) AndAlso File.Exists(answer) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal(TransactionTests.APPROVED_SALE, File.ReadAllText(answer))
+        Assert.False(File.Exists(request))
+        Assert.Equal(New String() {"Waiting", "Detected", "Processed"}, steps.Distinct().ToArray())
+    End Sub
+
+End Class
