@@ -20,6 +20,7 @@ Module Terminal
         port = New SerialPort(args(0))
         port.Open()
         port.ReadTimeout = WAIT
+        Console.WriteLine("playing " & args(1) & " on " & args(0))
         For Each line As String In IO.File.ReadAllLines(args(1))
             Dim words As String() = line.TrimStart.Split(New Char() {" "c}, 2)
             Select Case words(0)
