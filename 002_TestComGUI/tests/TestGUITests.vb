@@ -30,24 +30,33 @@ Public Class TestGUITests
     End Function
 
     ''' <summary>
-    ''' Started as a user starts it; its port box is read with xdotool and xclip.
+    ''' Started as a user starts it; its port box is read with xdotool and xclip. The second start
+    ''' is on a machine whose registry (an empty folder for Mono's) has no TEFII_NET key.
     ''' </summary>
     <Fact>
     Public Sub WindowShowsThePortNameOfTheResourceFolderGivenAsItsArgument()
         Dim folder As String = copyOfTheResourceFolder()
         File.WriteAllText(Path.Combine(folder, "serialParam.ini"),
             File.ReadAllText(Path.Combine(folder, "serialParam.ini")).Replace("portName = COM1", "portName = /dev/ttyTEST"))
+        Dim emptyRegistry As String = Directory.CreateDirectory(Path.Combine(folder, "registry")).FullName
 
-        Dim window As Process = Process.Start("mono", """" & Path.Combine(AppContext.BaseDirectory, "TestComGUI.exe") & """ """ & folder & """")
-        Try
-            Dim id As String = run("timeout", "30 xdotool search --sync --onlyvisible --name ""Prueba de Puerto Serial""").Split(ControlChars.Lf)(0)
-            run("xdotool", "windowfocus --sync " & id & " key --window " & id & " ctrl+a ctrl+c")
-            Threading.Thread.Sleep(500)
-            Assert.Equal("/dev/ttyTEST", run("xclip", "-o -selection clipboard"))
-        Finally
-            window.Kill()
-            Directory.Delete(folder, True)
-        End Try
+        For Each registry As String In {Nothing, emptyRegistry}
+            Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppContext.BaseDirectory, "TestComGUI.exe") & """ """ & folder & """")
+            info.UseShellExecute = False
+            info.WorkingDirectory = emptyRegistry
+            If registry IsNot Nothing Then info.EnvironmentVariables("MONO_REGISTRY_PATH") = registry
+            Dim window As Process = Process.Start(info)
+            Try
+                Dim id As String = run("timeout", "30 xdotool search --sync --onlyvisible --name ""Prueba de Puerto Serial""").Split(ControlChars.Lf)(0)
+                run("xdotool", "windowfocus --sync " & id & " key --window " & id & " ctrl+a ctrl+c")
+                Threading.Thread.Sleep(500)
+                Assert.Equal("/dev/ttyTEST", run("xclip", "-o -selection clipboard"))
+            Finally
+                window.Kill()
+                window.WaitForExit()
+            End Try
+        Next
+        Directory.Delete(folder, True)
     End Sub
 
     ''' <summary>

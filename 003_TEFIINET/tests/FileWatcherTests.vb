@@ -17,7 +17,7 @@ Public Class FileWatcherTests
     End Sub
 
     <Fact>
-    Public Sub RequestFileDroppedGetsItsAnswerWrittenAndIsDeleted()
+    Public Sub RequestFileDroppedGetsItsAnswerWrittenAndIsDeletedThenTheServiceStops()
         Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(folder)
         For Each setting As String In {"filewatch_path", "fileout_path"}
@@ -29,7 +29,10 @@ Public Class FileWatcherTests
         Dim service As New Threading.Thread(AddressOf watcher.startService)
         service.IsBackground = True
         service.Start()
-        Threading.Thread.Sleep(1000)
+        For wait As Integer = 1 To 100
+            If steps.Contains("Waiting") Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
 
         Dim request As String = Path.Combine(folder, "tefii_request.txt")
         File.WriteAllText(request, TransactionTests.SALE)
@@ -41,6 +44,10 @@ Public Class FileWatcherTests
         Assert.Equal(TransactionTests.APPROVED_SALE, File.ReadAllText(answer))
         Assert.False(File.Exists(request))
         Assert.Equal(New String() {"Waiting", "Detected", "Processed"}, steps.Distinct().ToArray())
+
+        Dim stopping As New Threading.Thread(AddressOf watcher.stopService)
+        stopping.Start()
+        Assert.True(stopping.Join(5000), "stopService did not return")
     End Sub
 
 End Class

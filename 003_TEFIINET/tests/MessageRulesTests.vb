@@ -59,6 +59,11 @@ Public Class MessageRulesTests
         provider.parseData(provider.formatFields("6000000000", "1000  0", fields, True), requested, provided, transport, presentation)
         Assert.Equal(New Object() {40, 42}, requested.ToArray())
         Assert.Empty(provided)
+
+        ' Length bytes 1 and 5: 105 characters.
+        provider.parseData(System.Text.Encoding.ASCII.GetBytes(HEADERS & Chr(28) & "77" & Chr(1) & Chr(5) & New String("A"c, 105) & Chr(28) & "48" & Chr(0) & Chr(2) & "00"), requested, provided, transport, presentation)
+        Assert.Equal(New String("A"c, 105), provided(77))
+        Assert.Equal("00", provided(48))
     End Sub
 
     <Fact>
@@ -84,6 +89,18 @@ Public Class MessageRulesTests
         received(48) = "00"
         provider.fillDataProvided(received, False)
         Assert.True(provider.isApproved())
+    End Sub
+
+    <Fact>
+    Public Sub MergingAnIterationAgainKeepsTheLaterIterations()
+        Dim provider As New PlainMessageDataProvider()
+        provider.setField("111111", 1, 1)
+        provider.setField("222222", 1, 2)
+        Dim received As New PropertyCollection
+        received.Add(1, "333333")
+        provider.fillDataProvided(received, False, 1)
+        Assert.Equal("333333", provider.getField(1, 1))
+        Assert.Equal("222222", provider.getField(1, 2))
     End Sub
 
     <Fact>

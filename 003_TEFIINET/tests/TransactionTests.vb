@@ -78,8 +78,9 @@ Public Class TransactionTests
     End Sub
 
     <Fact>
-    Public Sub RequestWithAWrongLRCAnswers99()
+    Public Sub RequestWithAWrongLRCOrADeviceThatCannotBeMadeAnswers99()
         Assert.Equal("99", managerWith("device.DummyDevice").getTEFAuthorization("01,10000,1379,001,E"))
+        Assert.Equal("99", managerWith("device.NoSuchDevice").getTEFAuthorization(SALE))
     End Sub
 
 End Class

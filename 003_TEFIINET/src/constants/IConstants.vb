@@ -61,14 +61,17 @@ Public Class IConstants
 
     Public Shared Function getResourcePath() As String
         If realSourcePath Is Nothing Then
-            Dim location_ As String
-            ' The Wow6432Node key is tried first and then the native one. If neither exists, key
-            ' is Nothing and GetValue throws.
+            Dim location_ As String = ABSOLUTE_PATH
+            ' The Wow6432Node key is tried first and then the native one. If neither exists, or it
+            ' has no tefIINetPath value, ABSOLUTE_PATH is used.
             Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Wow6432Node\TEFII_NET", False)
             If key Is Nothing Then
                 key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\TEFII_NET", False)
             End If
-            location_ = CStr(key.GetValue("tefIINetPath", Nothing))
+            If key IsNot Nothing Then
+                location_ = CStr(key.GetValue("tefIINetPath", ABSOLUTE_PATH))
+                key.Close()
+            End If
             My.Application.Log.WriteEntry("location_ = " & location_, TraceEventType.Information)
             ' The registry value plus SOURCE_PATH, so C:\TEFII_NET gives C:\TEFII_NET\resource.
             realSourcePath = FileIO.FileSystem.CombinePath(location_, SOURCE_PATH)

@@ -42,8 +42,8 @@ Namespace data
         End Sub
 
         ''' <summary>
-        ''' An iteration of zero or less targets fullData. A positive iteration removes that list
-        ''' entry, which shifts every later iteration of the field down by one. It throws when the
+        ''' An iteration of zero or less targets fullData. A positive iteration empties that list
+        ''' entry, so every later iteration of the field keeps its place. It throws when the
         ''' iteration is beyond the list.
         ''' </summary>
         Public Sub removeField(ByVal pIndex As Integer, ByVal pIteration As Integer)
@@ -52,7 +52,7 @@ Namespace data
             Else
                 Dim providedFields As ArrayList = CType(additionalData(pIndex), ArrayList)
                 If providedFields IsNot Nothing Then
-                    providedFields.RemoveAt(pIteration - 1)
+                    providedFields(pIteration - 1) = Nothing
                 End If
             End If
 
@@ -355,8 +355,8 @@ Namespace data
                 ' the data and the next separator.
                 While index < pData.Length
                     itemField = CInt(Val(CStr(Chr(pData(index))) & CStr(Chr(pData(index + 1)))))
-                    ' Val ignores the blanks Str adds, so length bytes 1 and 23 read as 123.
-                    itemLen = CInt(Val(Str(pData(index + 2)) & Str(pData(index + 3))))
+                    ' Each length byte holds two decimal digits, so bytes 1 and 5 read as 105.
+                    itemLen = CInt(pData(index + 2)) * 100 + pData(index + 3)
                     itemData = ""
                     If itemLen > 0 Then
                         For dataIndex = 1 To itemLen

@@ -216,7 +216,7 @@ Namespace data
                 characterLRC = Right(pMessage, pMessage.Length - separator - 1)
 
                 ' parse the hexadecimal number String
-                numberLRC = Integer.Parse(CStr(characterLRC), NumberStyles.AllowHexSpecifier)
+                If Not Integer.TryParse(CStr(characterLRC), NumberStyles.AllowHexSpecifier, Nothing, numberLRC) Then Return False
                 Dim calculateLRC As Object
 
                 'calculate the LRC version of pMessage

@@ -40,13 +40,20 @@ Public MustInherit Class FileWatcher
     Sub startService()
         running = True
         active = True
+        ' Events stay on while the service runs, so files are caught between waits; stopService
+        ' turns them off.
+        watcher.EnableRaisingEvents = True
         Console.WriteLine("watching path " & watcher.Path & "...")
         Console.WriteLine()
         While running = True
             notifyFileEvent(watcher.Path, STEP_FILE_WAITING, Nothing)
             Console.WriteLine("waiting for event...")
-            watcher.WaitForChanged(WatcherChangeTypes.Created)
+            ' The wait times out every second so that stopService is seen.
+            While running AndAlso watcher.WaitForChanged(WatcherChangeTypes.Created, 1000).TimedOut
+            End While
         End While
+        ' A wait that was under way when stopService ran may have turned them back on.
+        watcher.EnableRaisingEvents = False
         active = False
     End Sub
 

@@ -37,6 +37,7 @@ Namespace filewatcher
 
             Dim pInputTran As String = Nothing
             Dim cAuthorization As String = Nothing
+            Dim readError As System.Exception = Nothing
 
             Dim i As Integer = 0
             Try
@@ -45,8 +46,15 @@ Namespace filewatcher
                 System.IO.File.Copy(e.FullPath, tempfile, True)
             Catch ex As System.Exception
                 Console.WriteLine("Copy failed. Retrying...")
-                ' There is only one retry; a second failure propagates out of the handler.
-                System.IO.File.Copy(e.FullPath, tempfile, True)
+                ' There is only one retry, a second later, as the writer may still hold the file. A
+                ' second failure deletes the temporary file and propagates out of the handler.
+                System.Threading.Thread.Sleep(1000)
+                Try
+                    System.IO.File.Copy(e.FullPath, tempfile, True)
+                Catch
+                    System.IO.File.Delete(tempfile)
+                    Throw
+                End Try
             End Try
 
             Try
@@ -59,7 +67,7 @@ Namespace filewatcher
                 Console.WriteLine(exc)
                 Console.WriteLine(exc.Message)
                 Console.WriteLine(exc.StackTrace)
-
+                readError = exc
             End Try
 
             If Not textReader Is Nothing Then
@@ -68,11 +76,13 @@ Namespace filewatcher
 
             If Not reader Is Nothing Then
                 reader.Close()
-                ' The temporary copy is deleted only if the reader was created.
-                System.IO.File.Delete(tempfile)
             End If
+            System.IO.File.Delete(tempfile)
 
-            ' Nothing is written when the file was empty or could not be read.
+            ' A read failure is raised after the cleanup, so the watcher reports an error.
+            If readError IsNot Nothing Then Throw readError
+
+            ' Nothing is written when the file was empty.
             If Not (pInputTran Is Nothing) Then
                 Dim TransMgr As New TEFTransactionManager()
                 cAuthorization = TransMgr.getTEFAuthorization(pInputTran)

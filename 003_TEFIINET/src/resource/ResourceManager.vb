@@ -46,7 +46,8 @@ Namespace resource
 			resourceData = New PropertyCollection
 			' Each line is split at "=", and lines starting with #, ! or // are skipped. Only the
 			' first two fields are kept, so "a=b=c" stores the value "b".
-			With New Microsoft.VisualBasic.FileIO.TextFieldParser(pSourceFile)
+			Using parser As New Microsoft.VisualBasic.FileIO.TextFieldParser(pSourceFile)
+			With parser
 				.SetDelimiters("=")
 				.CommentTokens = New String() {"#", "!", "//"}
 				While Not .EndOfData
@@ -59,6 +60,7 @@ Namespace resource
 					End If
 				End While
 			End With
+			End Using
 		End Sub
 
 		''' <summary>

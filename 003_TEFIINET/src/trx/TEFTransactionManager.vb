@@ -366,8 +366,9 @@ Public Class TEFTransactionManager
         End Try
 
         ' Runs for every path except abort, GET_PAN and ACK, which close the device and return
-        ' earlier.
-        vDevice.close()
+        ' earlier. A provider or device that could not be made leaves only the code "99".
+        If vDevice IsNot Nothing Then vDevice.close()
+        If vProvider Is Nothing Then Return vResponseCode
 
         'Rellenamos el PropContainer con los datos de cierre de la transaccion
         vProvider.setField(vResponseCode, 0)
