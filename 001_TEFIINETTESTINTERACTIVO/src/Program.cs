@@ -21,9 +21,8 @@ namespace TEFII_NET_TEST_INTERACTIVO
             bool proceed;
             if (answer != null)
             {
-                answer = answer.Trim();
-                // Only "S" is matched case-insensitively; "Y", "SI" and "YES" must be typed in
-                // upper case, so "y" or "si" aborts the transaction.
+                answer = answer.Trim().ToUpper();
+                // "S", "Y", "SI" and "YES" continue, in any case.
                 proceed = "S".Equals(answer.ToUpper()) || "Y".Equals(answer) || "SI".Equals(answer) || "YES".Equals(answer);
             }
             else
