@@ -23,7 +23,7 @@ namespace TEFII_NET_TEST_INTERACTIVO
             {
                 answer = answer.Trim().ToUpper();
                 // "S", "Y", "SI" and "YES" continue, in any case.
-                proceed = "S".Equals(answer.ToUpper()) || "Y".Equals(answer) || "SI".Equals(answer) || "YES".Equals(answer);
+                proceed = "S".Equals(answer) || "Y".Equals(answer) || "SI".Equals(answer) || "YES".Equals(answer);
             }
             else
             {
