@@ -45,6 +45,22 @@ Public Class FileWatcherTests
         Assert.False(File.Exists(request))
         Assert.Equal(New String() {"Waiting", "Detected", "Processed"}, steps.Distinct().ToArray())
 
+        ' A writer that moves its request in and still holds it when it is detected: the copy is
+        ' tried again later.
+        File.Delete(answer)
+        Dim written As String = Path.GetTempFileName()
+        Using writer As New StreamWriter(New FileStream(written, FileMode.Create, FileAccess.Write, FileShare.None))
+            writer.Write(TransactionTests.SALE)
+            File.Move(written, request)
+            Threading.Thread.Sleep(300)
+        End Using
+        For wait As Integer = 1 To 100
+            If Not File.Exists(request) AndAlso File.Exists(answer) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal(TransactionTests.APPROVED_SALE, File.ReadAllText(answer))
+        Assert.DoesNotContain("Error", steps)
+
         Dim stopping As New Threading.Thread(AddressOf watcher.stopService)
         stopping.Start()
         Assert.True(stopping.Join(5000), "stopService did not return")
