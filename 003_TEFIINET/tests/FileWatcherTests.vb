@@ -16,6 +16,17 @@ Public Class FileWatcherTests
         steps.Enqueue(FileWatcher.STEP_FILE_ARRAY(pStep))
     End Sub
 
+    ''' <summary>
+    ''' Waits up to 10 s for the request to be taken and its answer written, and reads the answer.
+    ''' </summary>
+    Private Shared Function answerOnceTaken(ByVal pRequest As String, ByVal pAnswer As String) As String
+        For wait As Integer = 1 To 100
+            If Not File.Exists(pRequest) AndAlso File.Exists(pAnswer) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Return File.ReadAllText(pAnswer)
+    End Function
+
     <Fact>
     Public Sub RequestFileDroppedGetsItsAnswerWrittenAndIsDeletedThenTheServiceStops()
         Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
@@ -37,11 +48,7 @@ Public Class FileWatcherTests
         Dim request As String = Path.Combine(folder, "tefii_request.txt")
         File.WriteAllText(request, TransactionTests.SALE)
         Dim answer As String = Path.Combine(folder, "tefii_response.txt")
-        For wait As Integer = 1 To 100
-            If Not File.Exists(request) AndAlso File.Exists(answer) Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
-        Assert.Equal(TransactionTests.APPROVED_SALE, File.ReadAllText(answer))
+        Assert.Equal(TransactionTests.APPROVED_SALE, answerOnceTaken(request, answer))
         Assert.False(File.Exists(request))
         Assert.Equal(New String() {"Waiting", "Detected", "Processed"}, steps.Distinct().ToArray())
 
@@ -54,11 +61,7 @@ Public Class FileWatcherTests
             File.Move(written, request)
             Threading.Thread.Sleep(300)
         End Using
-        For wait As Integer = 1 To 100
-            If Not File.Exists(request) AndAlso File.Exists(answer) Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
-        Assert.Equal(TransactionTests.APPROVED_SALE, File.ReadAllText(answer))
+        Assert.Equal(TransactionTests.APPROVED_SALE, answerOnceTaken(request, answer))
         Assert.DoesNotContain("Error", steps)
 
         Dim stopping As New Threading.Thread(AddressOf watcher.stopService)
