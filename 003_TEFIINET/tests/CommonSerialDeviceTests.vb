@@ -46,11 +46,14 @@ Public Class CommonSerialDeviceTests
     <Fact>
     Public Sub TerminalThatDoesNotAnswerGives05()
         TEFSerialParameters.getInstance().setAttribute("shortTimeout", "300")
-        Using line As New SerialLine()
-            TEFSerialParameters.getInstance().setSerialPortName(line.Pos)
-            Assert.StartsWith("01,05,", TransactionTests.managerWith("device.CommonSerialDevice").getTEFAuthorization(TransactionTests.SALE))
-        End Using
-        TEFSerialParameters.getInstance().setAttribute("shortTimeout", "3000")
+        Try
+            Using line As New SerialLine()
+                TEFSerialParameters.getInstance().setSerialPortName(line.Pos)
+                Assert.StartsWith("01,05,", TransactionTests.managerWith("device.CommonSerialDevice").getTEFAuthorization(TransactionTests.SALE))
+            End Using
+        Finally
+            TEFSerialParameters.getInstance().setAttribute("shortTimeout", "3000")
+        End Try
     End Sub
 
 End Class
