@@ -62,6 +62,15 @@ Public Class FileWatcherTests
             Threading.Thread.Sleep(300)
         End Using
         Assert.Equal(TransactionTests.APPROVED_SALE, answerOnceTaken(request, answer))
+
+        ' A writer that creates the request in the folder and writes it a little later: the copy
+        ' taken before it wrote is empty, and is taken again.
+        File.Delete(answer)
+        Using writer As New StreamWriter(request)
+            Threading.Thread.Sleep(300)
+            writer.Write(TransactionTests.SALE)
+        End Using
+        Assert.Equal(TransactionTests.APPROVED_SALE, answerOnceTaken(request, answer))
         Assert.DoesNotContain("Error", steps)
 
         Dim stopping As New Threading.Thread(AddressOf watcher.stopService)

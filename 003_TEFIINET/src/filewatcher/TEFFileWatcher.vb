@@ -44,10 +44,13 @@ Namespace filewatcher
                 Console.WriteLine("Trying to copy " & e.FullPath & " to " & tempfile)
 
                 System.IO.File.Copy(e.FullPath, tempfile, True)
+                ' A copy taken before the writer has written the request is empty.
+                If New FileInfo(tempfile).Length = 0 Then Throw New IOException("Empty copy of " & e.FullPath)
             Catch ex As System.Exception
                 Console.WriteLine("Copy failed. Retrying...")
-                ' There is only one retry, a second later, as the writer may still hold the file. A
-                ' second failure deletes the temporary file and propagates out of the handler.
+                ' There is only one retry, a second later, as the writer may still hold the file or
+                ' not have written it yet. A second failure deletes the temporary file and
+                ' propagates out of the handler.
                 System.Threading.Thread.Sleep(1000)
                 Try
                     System.IO.File.Copy(e.FullPath, tempfile, True)
