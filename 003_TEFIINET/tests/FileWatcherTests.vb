@@ -73,6 +73,19 @@ Public Class FileWatcherTests
         Assert.Equal(TransactionTests.APPROVED_SALE, answerOnceTaken(request, answer))
         Assert.DoesNotContain("Error", steps)
 
+        ' A writer that still holds its request when the copy is retried: the watcher reports an
+        ' error and keeps the request.
+        Using writer As New FileStream(request, FileMode.Create, FileAccess.Write, FileShare.None)
+            For wait As Integer = 1 To 50
+                If steps.Contains("Error") Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Threading.Thread.Sleep(300)
+        End Using
+        Assert.Contains("Error", steps)
+        Assert.True(File.Exists(request))
+        File.Delete(request)
+
         Dim stopping As New Threading.Thread(AddressOf watcher.stopService)
         stopping.Start()
         Assert.True(stopping.Join(5000), "stopService did not return")

@@ -79,6 +79,8 @@ Public MustInherit Class FileWatcher
             Console.WriteLine(ex.GetType())
             Console.WriteLine(ex.StackTrace)
             notifyFileEvent(e.FullPath, STEP_FILE_ERROR, ex)
+            ' A request that could not be answered is kept.
+            Return
         End Try
 
         Try

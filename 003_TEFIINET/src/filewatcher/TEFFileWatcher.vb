@@ -82,7 +82,8 @@ Namespace filewatcher
             End If
             System.IO.File.Delete(tempfile)
 
-            ' A read failure is raised after the cleanup, so the watcher reports an error.
+            ' A read failure is raised after the cleanup, so the watcher reports an error and keeps
+            ' the request.
             If readError IsNot Nothing Then Throw readError
 
             ' Nothing is written when the file was empty.
