@@ -17,7 +17,7 @@ Namespace data
         ''' <summary>
         ''' Starts as descriptor 0 until setAnswerMessage replaces it.
         ''' </summary>
-        Private answerMessage As String = resource.TEFDescriptors.getInstance.getDescriptor(0)
+        Private answerMessage As String = resource.TEFDescriptors.getInstance.getDescriptor(constants.IConstants.ERRORCODE_NOERROR)
 
         Public Sub New()
             fullData = New System.Data.PropertyCollection
@@ -128,11 +128,11 @@ Namespace data
         ''' counts as not approved.
         ''' </summary>
         Public Function isApproved() As Boolean Implements IDataProvider.isApproved
-            Dim pResponseCode As Object = getField(48)
+            Dim pResponseCode As Object = getField(constants.IConstants.ID_ANSWER_CODE)
             If pResponseCode Is Nothing Then
                 Return False
             Else
-                If pResponseCode.Equals("00") Then
+                If pResponseCode.Equals(constants.IConstants.ANSWER_TYPE_APPROVED) Then
                     Return True
                 End If
             End If
@@ -172,7 +172,7 @@ Namespace data
                         fullData.Add(key, newValue)
                     Else
                         If Not newValue.Equals(oldValue) Then
-                            Throw New exception.TEFException(10)
+                            Throw New exception.TEFException(constants.IConstants.ERRORCODE_CAMPO_NO_CORRESPONDE)
                         End If
                     End If
                 End If
@@ -206,7 +206,7 @@ Namespace data
                                 setField(newValue, key, pIteration)
                             Else
                                 If Not newValue.Equals(oldValue) Then
-                                    Throw New exception.TEFException(10)
+                                    Throw New exception.TEFException(constants.IConstants.ERRORCODE_CAMPO_NO_CORRESPONDE)
                                 End If
                             End If
                         End If
@@ -377,7 +377,7 @@ Namespace data
                 Console.WriteLine(thrownExc.Message)
                 Console.WriteLine(thrownExc.GetType())
                 Console.WriteLine(thrownExc.StackTrace)
-                Throw New exception.TEFException(11, thrownExc)
+                Throw New exception.TEFException(constants.IConstants.ERRORCODE_FORMATO_MENSAJE_NO_VALIDO, thrownExc)
             End Try
         End Sub
 

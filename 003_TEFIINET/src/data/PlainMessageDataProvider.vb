@@ -1,3 +1,4 @@
+Imports TEFII_NET.constants
 Imports TEFII_NET.exception
 Imports System.Globalization
 Imports System.Collections
@@ -18,7 +19,7 @@ Namespace data
             ' The checksum is checked before any token is read; a mismatch raises TEFException
             ' code 11.
             If Not validateLRC(pData) Then
-                Throw New TEFException(11)
+                Throw New TEFException(IConstants.ERRORCODE_FORMATO_MENSAJE_NO_VALIDO)
             End If
 
             Dim msgTokens As String()

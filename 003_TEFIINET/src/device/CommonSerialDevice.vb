@@ -150,7 +150,7 @@ Namespace device
             If outDataRecv Then
                 Return outData
             Else
-                Throw New exception.TEFException(1)
+                Throw New exception.TEFException(constants.IConstants.ERRORCODE_RECEIVE_ERROR)
             End If
 
         End Function
@@ -199,7 +199,7 @@ Namespace device
             '******************************************************
             nextByte = CByte(serialPort.ReadByte())
             If Not nextByte = BYTE_ETX Then
-                Throw New exception.TEFException(11)
+                Throw New exception.TEFException(constants.IConstants.ERRORCODE_FORMATO_MENSAJE_NO_VALIDO)
             End If
             pkgCalculated = CType(pkgCalculated Xor nextByte, Byte)
             '******************************************************
@@ -207,7 +207,7 @@ Namespace device
             '******************************************************
             nextByte = CByte(serialPort.ReadByte())
             If Not nextByte = pkgCalculated Then
-                Throw New exception.TEFException(11)
+                Throw New exception.TEFException(constants.IConstants.ERRORCODE_FORMATO_MENSAJE_NO_VALIDO)
             End If
 
             Return outData
@@ -288,7 +288,7 @@ Namespace device
             If outDataSent Then
                 Return outData
             Else
-                Throw New exception.TEFException(2)
+                Throw New exception.TEFException(constants.IConstants.ERRORCODE_SEND_ERROR)
             End If
         End Function
 

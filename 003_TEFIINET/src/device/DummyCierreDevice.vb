@@ -1,3 +1,4 @@
+Imports TEFII_NET.constants
 Imports TEFII_NET.exception
 Imports TEFII_NET.resource
 Imports TEFII_NET.trx
@@ -249,7 +250,7 @@ Public Class DummyCierreDevice
         If lSuccess Then
             Return lResult
         Else
-            Throw New TEFException(1)
+            Throw New TEFException(IConstants.ERRORCODE_RECEIVE_ERROR)
         End If
     End Function
 
@@ -309,7 +310,7 @@ Public Class DummyCierreDevice
         If lSuccess Then
             Return lResult
         Else
-            Throw New TEFException(2)
+            Throw New TEFException(IConstants.ERRORCODE_SEND_ERROR)
         End If
     End Function
 

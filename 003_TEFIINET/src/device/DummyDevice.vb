@@ -132,7 +132,7 @@ Public Class DummyDevice
         If recvCampo Then
             Return r
         Else
-            Throw New exception.TEFException(1)
+            Throw New exception.TEFException(constants.IConstants.ERRORCODE_RECEIVE_ERROR)
         End If
 
     End Function
@@ -189,7 +189,7 @@ Public Class DummyDevice
         If recv Then
             Return r
         Else
-            Throw New exception.TEFException(2)
+            Throw New exception.TEFException(constants.IConstants.ERRORCODE_SEND_ERROR)
         End If
 
     End Function

@@ -1,3 +1,5 @@
+Imports TEFII_NET.constants
+
 Namespace trx
 ''' <summary>
 ''' Esta clase es el punto de entrada principal del TEF_II, y es la que realiza las acciones de mayor
@@ -113,7 +115,7 @@ Public Class TEFTransactionManager
         Dim vDataResponse As Object, vFunction As String = ""
         Dim vProvider As TEFII_NET.data.IDataProvider = Nothing, vDevice As TEFII_NET.trx.ITEFTrxDevice = Nothing
         Dim vPresentationHeader As String, vRcvdPresentationHeader As String = Nothing, vPropColl As PropertyCollection = Nothing
-        Dim vStep As Integer = -1, vResponseCode As String = "00"
+        Dim vStep As Integer = -1, vResponseCode As String = IConstants.ANSWER_TYPE_APPROVED
         Dim vTransportHeader As String = Nothing, vDataRcvd As ArrayList = Nothing
         Dim vNumIteration As Integer = 0
 
@@ -135,7 +137,7 @@ Public Class TEFTransactionManager
                 Console.WriteLine("Function = " & vFunction)
                 ' Function "00" is handed over to checkLastTransaction, which opens and closes the
                 ' device on its own. None of the code below runs for it.
-                If vFunction.Equals("00") Then 'Si es un ACK
+                If vFunction.Equals(IConstants.CHECK_LAST_TRX_FUNCTION) Then 'Si es un ACK
                     Return checkLastTransaction()
                 Else
                     'Comprobamos si el cliente ha cambiado la accion
@@ -174,7 +176,7 @@ Public Class TEFTransactionManager
 
                 Console.WriteLine("Response:00")
                 Console.WriteLine("**********************************************")
-                Return "00"
+                Return IConstants.ANSWER_TYPE_APPROVED
             Else
 
                 vBytesToSend = Nothing
@@ -225,7 +227,7 @@ Public Class TEFTransactionManager
                     ' exception is raised at step 0, so the pending message is refused and the
                     ' answer is "05".
                     If Not vRcvdPresentationHeader.Equals(vPresentationHeader) Then
-                        Throw New TEFII_NET.exception.TEFException(9)
+                        Throw New TEFII_NET.exception.TEFException(IConstants.ERRORCODE_FUNCION_NO_CORRESPONDE)
                     End If
 
                     'Rellenamos el PropContainer con los datos necesarios que el cliente nos ha pedido
@@ -240,7 +242,7 @@ Public Class TEFTransactionManager
                         ' Lookup errors are swallowed on purpose, so a missing "GETPAN"
                         ' configuration falls back to fields 0 and 95.
                         Try
-                            vOutputFields = resource.TEFFunctionsFields.getInstance.getOutputFields("GETPAN")
+                            vOutputFields = resource.TEFFunctionsFields.getInstance.getOutputFields(IConstants.GETPAN_FUNCTION_ID)
                         Catch vEx As System.Exception
 
                         End Try
@@ -258,7 +260,7 @@ Public Class TEFTransactionManager
                         End If
 
                         'Es necesario cerrar el dispositivo antes de preguntar por el pan
-                        vProvider.setField("00", 0)
+                        vProvider.setField(IConstants.ANSWER_TYPE_APPROVED, 0)
 
                         vDevice.close()
 
@@ -308,7 +310,7 @@ Public Class TEFTransactionManager
                 'Comprobamos si la orden de salida es correcta
                 If vProvider.isApproved = False Then
                     ' Only the code changes; the transaction data is still read and returned.
-                    vResponseCode = "02" 'ERROR EN PAGO
+                    vResponseCode = IConstants.ANSWER_TYPE_REJECTED_ONLINE 'ERROR EN PAGO
                 End If
 
                 vDevice.acceptsMessage()
@@ -337,7 +339,7 @@ Public Class TEFTransactionManager
             Console.WriteLine(vEx.StackTrace)
             Select Case vStep
                 Case -1
-                    vResponseCode = "99"
+                    vResponseCode = IConstants.ANSWER_TYPE_REJECTED_UNKNOWN_ERROR
                 Case 0
                     ' Si el paso es menor que cero, no tenemos que enviar un NACK.
                     ' Solo en el paso cero se envia el NACK porque quiere decir que el TEF
@@ -353,13 +355,13 @@ Public Class TEFTransactionManager
 
                     'Puede ser que si el vFunction es nothing es por que nos han pasado mal los datos cuando invocamos al TEFII_API y podríamos dar un error 06.
                     If (vFunction Is Nothing) Or "".Equals(vFunction) Then
-                        vResponseCode = "06"
+                        vResponseCode = IConstants.ANSWER_TYPE_REJECTED_WRONGMSG
                     Else
-                        vResponseCode = "05"
+                        vResponseCode = IConstants.ANSWER_TYPE_REJECTED_OFFLINE
                     End If
 
                 Case 1
-                    vResponseCode = "03" 'ERROR EN COMUNICACIÓN
+                    vResponseCode = IConstants.ANSWER_TYPE_TIMEOUT 'ERROR EN COMUNICACIÓN
 
             End Select
 
@@ -402,7 +404,7 @@ Public Class TEFTransactionManager
         Dim vProvider As TEFII_NET.data.IDataProvider = resource.TEFDrivers.getInstance.getDataProvider
         Dim vDevice As TEFII_NET.trx.ITEFTrxDevice = resource.TEFDrivers.getInstance.getDevice
         Dim vPresentationHeader As String, vPropColl As PropertyCollection
-        Dim vStep As Integer = 0, vResponseCode As String = "00"
+        Dim vStep As Integer = 0, vResponseCode As String = IConstants.ANSWER_TYPE_APPROVED
         Dim vTransportHeader As String = Nothing, vDataRcvd As ArrayList = Nothing
 
         vRequestedFields = resource.TEFFields.getInstance.getComprobFields
@@ -422,7 +424,7 @@ Public Class TEFTransactionManager
             ' The check is always sent as function "00" with 0 printers. parseData overwrites
             ' vPresentationHeader with the received header, and that header identifies the real
             ' function.
-            vPresentationHeader = resource.TEFFunctions.getInstance.getPresentationHeader("00", 0)
+            vPresentationHeader = resource.TEFFunctions.getInstance.getPresentationHeader(IConstants.CHECK_LAST_TRX_FUNCTION, 0)
 
             Dim vBytesToSend() As Byte = vProvider.formatFields(vTransportHeader, vPresentationHeader, vDataRcvd, True)
 
@@ -445,7 +447,7 @@ Public Class TEFTransactionManager
 
             'Comprobamos si la orden de salida es correcta
             If vProvider.isApproved = False Then
-                vResponseCode = "02" 'ERROR EN LA TRANSACCION
+                vResponseCode = IConstants.ANSWER_TYPE_REJECTED_ONLINE 'ERROR EN LA TRANSACCION
             End If
         Catch vEx As System.Exception
             Console.WriteLine(vEx.Message)
@@ -453,9 +455,9 @@ Public Class TEFTransactionManager
             Console.WriteLine(vEx.StackTrace)
 
             If vStep = 0 Then
-                vResponseCode = "05"
+                vResponseCode = IConstants.ANSWER_TYPE_REJECTED_OFFLINE
             Else
-                vResponseCode = "03" 'ERROR EN COMUNICACIÓN
+                vResponseCode = IConstants.ANSWER_TYPE_TIMEOUT 'ERROR EN COMUNICACIÓN
             End If
 
         End Try
