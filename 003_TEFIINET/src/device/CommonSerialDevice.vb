@@ -17,16 +17,16 @@ Namespace device
         '* Define the BYTES used
         '*****************************************************************************************
 
-        Private Const BYTE_STX As Byte = CByte(2)
-        Private Const BYTE_ETX As Byte = CByte(3)
-        Private Const BYTE_ACK As Byte = CByte(6)
-        Private Const BYTE_NACK As Byte = CByte(21)
+        Private Const BYTE_STX As Byte = 2
+        Private Const BYTE_ETX As Byte = 3
+        Private Const BYTE_ACK As Byte = 6
+        Private Const BYTE_NACK As Byte = 21
 
         ''' <summary>
         ''' Shared one-byte arrays so ACK and NACK can be passed straight to writeSerial.
         ''' </summary>
-        Private Shared ARRAY_ACK() As Byte = {CByte(6)} 'BYTE_ACK
-        Private Shared ARRAY_NACK() As Byte = {CByte(21)} 'BYTE_NACK
+        Private Shared ARRAY_ACK() As Byte = {BYTE_ACK}
+        Private Shared ARRAY_NACK() As Byte = {BYTE_NACK}
 
         '*****************************************************************************************
         '* Manage the serial port of the computer
@@ -164,7 +164,7 @@ Namespace device
             '******************************************************
             '* it needs to read until STX byte to assure the start of the message
             '******************************************************
-            While Not nextByte = CByte(BYTE_STX)
+            While Not nextByte = BYTE_STX
                 ' Bytes before STX are discarded, so noise or a stray byte ahead of the frame is
                 ' skipped.
                 nextByte = CByte(serialPort.ReadByte())
@@ -183,13 +183,13 @@ Namespace device
             outData = New Byte(pkgLen - 1) {}
             ' The LRC is the XOR of both length bytes, every body byte and ETX. STX is not
             ' included.
-            pkgCalculated = CType(pkgHigh Xor pkgLow, Byte)
+            pkgCalculated = pkgHigh Xor pkgLow
             '******************************************************
             '* Next receive the Content Bytes
             '******************************************************
             For index As Integer = 0 To pkgLen - 1
                 outData(index) = CType(serialPort.ReadByte(), Byte)
-                pkgCalculated = CType(pkgCalculated Xor outData(index), Byte)
+                pkgCalculated = pkgCalculated Xor outData(index)
             Next
             ' The body is traced before ETX and LRC are checked, so rejected frames also appear in
             ' the trace.
@@ -201,7 +201,7 @@ Namespace device
             If Not nextByte = BYTE_ETX Then
                 Throw New exception.TEFException(constants.IConstants.ERRORCODE_FORMATO_MENSAJE_NO_VALIDO)
             End If
-            pkgCalculated = CType(pkgCalculated Xor nextByte, Byte)
+            pkgCalculated = pkgCalculated Xor nextByte
             '******************************************************
             '* Next receive and check the LRC
             '******************************************************
@@ -259,7 +259,7 @@ Namespace device
 
                     ' Any byte other than ACK, NACK included, counts as a failed attempt, and the
                     ' whole frame is sent again.
-                    If auxByte = CByte(BYTE_ACK) Then
+                    If auxByte = BYTE_ACK Then
                         '**************************************
                         '* Assign the timeout to the message
                         '**************************************
@@ -306,7 +306,7 @@ Namespace device
             '**************************************
             '* First add the STX
             '**************************************
-            outData(0) = CByte(BYTE_STX)
+            outData(0) = BYTE_STX
             '**************************************
             '* Secondly add the length of the message
             '**************************************
@@ -319,20 +319,20 @@ Namespace device
             '**************************************
             '* Next interate over the message getting the data
             '**************************************
-            Dim lrc As Byte = CType(outData(1) Xor outData(2), Byte)
+            Dim lrc As Byte = outData(1) Xor outData(2)
             For index As Integer = 0 To pData.Length() - 1
                 outData(index + 3) = pData(index)
-                lrc = CType(lrc Xor pData(index), Byte)
+                lrc = lrc Xor pData(index)
             Next
             '**************************************
             '* The message body must end with the ETX
             '**************************************
-            outData(outData.Length - 2) = CByte(BYTE_ETX)
-            lrc = CType(lrc Xor BYTE_ETX, Byte)
+            outData(outData.Length - 2) = BYTE_ETX
+            lrc = lrc Xor BYTE_ETX
             '**************************************
             '* Lastly write the LRC
             '**************************************
-            outData(outData.Length - 1) = CType(lrc, Byte)
+            outData(outData.Length - 1) = lrc
             Return outData
         End Function
 
