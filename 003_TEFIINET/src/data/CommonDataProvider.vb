@@ -109,7 +109,6 @@ Namespace data
                     providedFields = New ArrayList
                     additionalData.Add(pIndex, providedFields)
                 End If
-                value = Nothing
                 'get the value
                 If providedFields.Count > pIteration - 1 Then
                     value = CType(providedFields(pIteration - 1), String)

@@ -203,7 +203,7 @@ Namespace data
 
         Public Function validateLRC(ByVal pMessage As String) As Boolean
             '   check for valid format
-            Dim separator As Object
+            Dim separator As Integer
             separator = pMessage.LastIndexOf(",")
             ' The last comma must come after index 1 and must not be the final character;
             ' otherwise the result is False. For example, "01,2D" is valid because 0x30 Xor 0x31
@@ -212,19 +212,14 @@ Namespace data
                 Dim message As String
 
                 message = Left$(pMessage, separator + 1)
-                Dim characterLRC As Object
+                Dim characterLRC As String
                 Dim numberLRC As Integer
                 characterLRC = Right(pMessage, pMessage.Length - separator - 1)
 
                 ' parse the hexadecimal number String
-                If Not Integer.TryParse(CStr(characterLRC), NumberStyles.AllowHexSpecifier, Nothing, numberLRC) Then Return False
-                Dim calculateLRC As Object
-
-                'calculate the LRC version of pMessage
-                calculateLRC = Me.calculateLRC(message)
-
-                'compares hexadecimal numbers
-                Return (calculateLRC = numberLRC)
+                If Not Integer.TryParse(characterLRC, NumberStyles.AllowHexSpecifier, Nothing, numberLRC) Then Return False
+                'compares the LRC calculated from the message with the one it carries
+                Return (calculateLRC(message) = numberLRC)
             End If
 
             Return False

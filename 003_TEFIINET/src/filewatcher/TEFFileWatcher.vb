@@ -39,7 +39,6 @@ Namespace filewatcher
             Dim cAuthorization As String = Nothing
             Dim readError As System.Exception = Nothing
 
-            Dim i As Integer = 0
             Try
                 Console.WriteLine("Trying to copy " & e.FullPath & " to " & tempfile)
 
