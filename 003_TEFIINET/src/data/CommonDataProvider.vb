@@ -127,11 +127,11 @@ Namespace data
         ''' counts as not approved.
         ''' </summary>
         Public Function isApproved() As Boolean Implements IDataProvider.isApproved
-            Dim pResponseCode As Object = getField(constants.IConstants.ID_ANSWER_CODE)
-            If pResponseCode Is Nothing Then
+            Dim responseCode As Object = getField(constants.IConstants.ID_ANSWER_CODE)
+            If responseCode Is Nothing Then
                 Return False
             Else
-                If pResponseCode.Equals(constants.IConstants.ANSWER_TYPE_APPROVED) Then
+                If responseCode.Equals(constants.IConstants.ANSWER_TYPE_APPROVED) Then
                     Return True
                 End If
             End If

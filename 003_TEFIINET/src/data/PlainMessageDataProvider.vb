@@ -35,7 +35,7 @@ Namespace data
             If fields IsNot Nothing Then
                 Dim index As IEnumerator
                 Dim logical_index As Integer
-                Dim token_index As Integer
+                Dim field_code As Integer
                 Dim token As String
                 index = fields.GetEnumerator()
                 logical_index = 1
@@ -43,12 +43,12 @@ Namespace data
                 ' Configured input field codes are paired in order with tokens from index 1. The
                 ' loop stops when either the codes or the tokens run out.
                 While (index.MoveNext() And (logical_index < msgTokens.Length))
-                    token_index = index.Current()
+                    field_code = index.Current()
                     token = msgTokens(logical_index)
 
-                    TEFFields.getInstance().formatField(token, token_index)
+                    TEFFields.getInstance().formatField(token, field_code)
 
-                    add(token_index, token)
+                    add(field_code, token)
 
                     logical_index += 1
                 End While
@@ -146,16 +146,16 @@ Namespace data
                 Return response
             End If
 
-            Dim index0 As IEnumerator
+            Dim index As IEnumerator
             Dim code As Integer
             Dim value As String
             Dim iteration As Integer
 
-            index0 = respfields.GetEnumerator()
-            index0.Reset()
+            index = respfields.GetEnumerator()
+            index.Reset()
 
-            While index0.MoveNext()
-                code = CInt(index0.Current())
+            While index.MoveNext()
+                code = CInt(index.Current())
                 value = getField(code)
                 If response = "" Then
                     response = value
@@ -168,11 +168,11 @@ Namespace data
             iteration = 0
             While isMsgToBeContinue(iteration)
                 iteration += 1
-                index0 = respfields.GetEnumerator()
-                index0.Reset()
+                index = respfields.GetEnumerator()
+                index.Reset()
 
-                While index0.MoveNext()
-                    code = CInt(index0.Current())
+                While index.MoveNext()
+                    code = CInt(index.Current())
 
                     If code Then
 

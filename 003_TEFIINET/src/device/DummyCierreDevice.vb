@@ -277,7 +277,7 @@ Public Class DummyCierreDevice
         Dim lSuccess As Boolean = False
         Dim lIRetries As Int32 = 0
         Dim lIMaxRetries As Int32 = TEFSerialParameters.getInstance().getSerialRetries()
-        Dim lISLongTimeout As Int32 = TEFSerialParameters.getInstance().getSerialShortTimeout()
+        Dim lIShortTimeout As Int32 = TEFSerialParameters.getInstance().getSerialShortTimeout()
         Dim lILongTimeout As Int32 = TEFSerialParameters.getInstance().getSerialLongTimeout()
         ' With zero or fewer retries configured, nothing is written and TEFException(2) is thrown.
         Do While Not lSuccess And lIRetries < lIMaxRetries

@@ -207,16 +207,16 @@ Public Class DummyDevice
         arrayMsg(1) = CByte(len \ 256)
         arrayMsg(2) = CByte(len Mod 256)
         ' The checksum XORs both length bytes, every data byte and ETX; STX is left out.
-        Dim xor1 = arrayMsg(1) Xor arrayMsg(2)
+        Dim lrc = arrayMsg(1) Xor arrayMsg(2)
 
         For i As Integer = 0 To pData.Length - 1
             arrayMsg(i + 3) = pData(i)
-            xor1 = xor1 Xor pData(i)
+            lrc = lrc Xor pData(i)
         Next
 
         arrayMsg(arrayMsg.Length - 2) = BYTE_ETX
-        xor1 = xor1 Xor BYTE_ETX
-        arrayMsg(arrayMsg.Length - 1) = xor1
+        lrc = lrc Xor BYTE_ETX
+        arrayMsg(arrayMsg.Length - 1) = lrc
 
         Return arrayMsg
     End Function

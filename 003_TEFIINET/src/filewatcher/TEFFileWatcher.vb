@@ -35,7 +35,7 @@ Namespace filewatcher
             Dim textReader As TextReader = Nothing
             Dim writer As StreamWriter = Nothing
 
-            Dim pInputTran As String = Nothing
+            Dim inputTran As String = Nothing
             Dim cAuthorization As String = Nothing
             Dim readError As System.Exception = Nothing
 
@@ -64,7 +64,7 @@ Namespace filewatcher
                 textReader = TextReader.Synchronized(reader)
 
                 ' Only the first line of the request file is used.
-                pInputTran = textReader.ReadLine()
+                inputTran = textReader.ReadLine()
             Catch exc As System.Exception
                 Console.WriteLine(exc)
                 Console.WriteLine(exc.Message)
@@ -86,9 +86,9 @@ Namespace filewatcher
             If readError IsNot Nothing Then Throw readError
 
             ' Nothing is written when the file was empty.
-            If Not (pInputTran Is Nothing) Then
+            If Not (inputTran Is Nothing) Then
                 Dim TransMgr As New TEFTransactionManager()
-                cAuthorization = TransMgr.getTEFAuthorization(pInputTran)
+                cAuthorization = TransMgr.getTEFAuthorization(inputTran)
 
                 Dim filename As String
                 filename = Path.Combine(TEFFileWatcherParameters.getInstance().getFileoutPath(), TEFFileWatcherParameters.getInstance().getFileoutFilaname())
